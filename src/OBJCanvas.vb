@@ -1158,7 +1158,7 @@ Public Class OBJCanvas
     Public Function BaseExportCSSObject(fio As KernFileIO.KernFileIO, strCSSObj As String, strCSSFrame As String, userid As String, zindex As Integer, visible As Boolean, x As Integer, y As Integer, w As Integer, h As Integer) As Boolean
 
 
-        MyBase.ExportCSSObject(fio, strCSSObj, strCSSFrame, userid, zindex, visible, x, y, w, h)
+        Return MyBase.ExportCSSObject(fio, strCSSObj, strCSSFrame, userid, zindex, visible, x, y, w, h)
 
     End Function
 
@@ -1342,19 +1342,19 @@ Public Class OBJCanvas
         MyBase.ApplyPropertyBagToObject(jsonDataContent)
 
         Try
-            If jsonDataContent.Contains("BackgroundColor1") = True Then
+            If jsonDataContent.ContainsKey("BackgroundColor1") = True Then
                 Dim s As String = CType(jsonDataContent("BackgroundColor1"), String)
                 If s <> "NULL" Then
                     m_BackgroundColor1 = CType(jsonDataContent("BackgroundColor1"), String)
                 End If
             End If
-            If jsonDataContent.Contains("BackgroundColor2") = True Then
+            If jsonDataContent.ContainsKey("BackgroundColor2") = True Then
                 Dim s As String = CType(jsonDataContent("BackgroundColor2"), String)
                 If s <> "NULL" Then
                     m_BackgroundColor2 = CType(jsonDataContent("BackgroundColor2"), String)
                 End If
             End If
-            If jsonDataContent.Contains("DivBgImg") = True Then
+            If jsonDataContent.ContainsKey("DivBgImg") = True Then
                 Dim s As String = CType(jsonDataContent("DivBgImg"), String)
                 If s <> "NULL" Then
                     m_BodyBGFilename = m_kernel.FileToAbsolutePath(CType(jsonDataContent("DivBgImg"), String))
