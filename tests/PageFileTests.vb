@@ -93,6 +93,11 @@ Public Class PageFileTests
         Assert.Equal(4, host.Canvas.m_GradientStyle)
         Assert.True(host.Load("ARGB:FF112233" & vbLf & "ARGB:FF445566" & vbLf & "3"))
         Assert.Equal(3, host.Canvas.m_GradientStyle)
+
+        Dim mobile As New Host(mobile:=True)
+        mobile.Kernel.CurPageVersion = "9.5.0.0"
+        Assert.True(mobile.Load("ARGB:FF112233" & vbLf & "ARGB:FF445566" & vbLf & "2"))
+        Assert.Equal({"ARGB:FF445566", "2"}, {mobile.Canvas.m_BackgroundColor2, CStr(mobile.Canvas.m_GradientStyle)})
     End Sub
 
 End Class
