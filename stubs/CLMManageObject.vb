@@ -102,18 +102,18 @@ Namespace KernelManageObject
         ' removes the property.
         Public Function updateStrCSSObj(rule As String, values As Dictionary(Of String, String), other As Object) As String
             Dim declarations As New List(Of String)
-            Dim pending As New Dictionary(Of String, String)(values)
+            Dim seen As New HashSet(Of String)
             For Each declaration As String In CSSDeclarations(rule)
                 Dim name As String = declaration.Split(":"c)(0).Trim()
-                If Not pending.ContainsKey(name) Then
+                seen.Add(name)
+                If Not values.ContainsKey(name) Then
                     declarations.Add(declaration)
-                ElseIf pending(name) IsNot Nothing Then
-                    declarations.Add(name & ":" & pending(name))
+                ElseIf values(name) IsNot Nothing Then
+                    declarations.Add(name & ":" & values(name))
                 End If
-                pending.Remove(name)
             Next
-            For Each pair As KeyValuePair(Of String, String) In pending
-                If pair.Value IsNot Nothing Then
+            For Each pair As KeyValuePair(Of String, String) In values
+                If pair.Value IsNot Nothing And Not seen.Contains(pair.Key) Then
                     declarations.Add(pair.Key & ":" & pair.Value)
                 End If
             Next
