@@ -257,21 +257,26 @@ Public Class OBJCanvas
             dashPen = New Pen(Color.Black, 1.0)
             dashPen.DashStyle = Drawing2D.DashStyle.Dash
             graf.DrawRectangle(dashPen, xi, yi, wi - 1, hi - 1)
+            dashPen.Dispose()
             dashPen = New Pen(Color.Black, 1.0)
             dashPen.DashStyle = Drawing2D.DashStyle.Dash
             graf.DrawRectangle(dashPen, xi + 1, yi + 1, wi - 3, hi - 3)
+            dashPen.Dispose()
             dashPen = New Pen(Color.White, 1.0)
             dashPen.DashStyle = Drawing2D.DashStyle.Dash
             graf.DrawRectangle(dashPen, xi + 2, yi + 2, wi - 5, hi - 5)
+            dashPen.Dispose()
             dashPen = New Pen(Color.White, 1.0)
             dashPen.DashStyle = Drawing2D.DashStyle.Dash
             graf.DrawRectangle(dashPen, xi + 3, yi + 3, wi - 7, hi - 7)
+            dashPen.Dispose()
         Else
             ' Set the brush
             Dim Brush As Brush = GetBrush(m_GradientStyle, targetColor, targetColor2, xi, yi, wi + 1, hi + 1)
             ' The fill is one pixel larger than wi×hi on each axis. The brush is built on the same
             ' rectangle, so a gradient ends at its edge.
             graf.FillRectangle(Brush, xi, yi, wi + 1, hi + 1)
+            Brush.Dispose()
         End If
 
         ' I need to draw the bg filename
@@ -315,6 +320,7 @@ Public Class OBJCanvas
             Dim clonedBitmap As System.Drawing.Bitmap
 
             Dim targetImage As New Bitmap(bmpBodyBG, CInt(neww), CInt(newh))
+            bmpBodyBG.Dispose()
 
             Dim clone As Bitmap
             Dim x As Rectangle
@@ -352,9 +358,9 @@ Public Class OBJCanvas
             If Not clonedBitmap Is Nothing Then
                 graf.DrawImage(clonedBitmap, xi, yi)
 
-                targetImage.Dispose()
                 clonedBitmap.Dispose()
             End If
+            targetImage.Dispose()
         End If
 
     End Sub
@@ -372,7 +378,7 @@ Public Class OBJCanvas
         Dim imageExt As String = strpath.Substring(strpath.LastIndexOf("."))
 
         ' To avoid problem when reduce a a GIF
-        If imageExt = ".gif" Then
+        If imageExt.ToLower() = ".gif" Then
             maxValue = 0
             minValue = 0
             Return 1.0 ' Force no reduction
@@ -461,9 +467,10 @@ Public Class OBJCanvas
                     GenerateImage(ratio, BASESIZE_WIDTH * cRes, basefilename + SIZE_STRING + cRes.ToString(), imageExt, baseImage)
                 Next
 
-                baseImage.Dispose()
             End If
         Catch ex As Exception
+        Finally
+            If baseImage IsNot Nothing Then baseImage.Dispose()
         End Try
 
 
@@ -497,14 +504,15 @@ Public Class OBJCanvas
         ' We can get rid of graphic
         bmgraf.Dispose()
         Dim saveFormat As ImageFormat = ImageFormat.Png
-        ' imageExt is ByRef, so rewriting it to .png also changes the caller's variable for later
-        ' calls. JPEG extensions keep JPEG encoding.
-        Select Case imageExt
+        ' The copy keeps the original extension in any case, as the CSS url names it. JPEG and
+        ' bitmap extensions keep their encoding; the others are written as PNG.
+        Select Case imageExt.ToLower()
             Case ".jpg", ".jpeg"
                 saveFormat = ImageFormat.Jpeg
             Case ".gif"
+            Case ".bmp"
+                saveFormat = ImageFormat.Bmp
             Case Else
-                imageExt = ".png"
                 saveFormat = ImageFormat.Png
         End Select
 
@@ -1128,7 +1136,7 @@ Public Class OBJCanvas
         ' Check if the background is an image and override the previous background color to show the image.
         If m_BodyBGFilename <> "" Then
             ' With an image, the filter loads the image instead of the gradient.
-            style += "filter:progid:DXImageTransform.Microsoft.AlphaImageLoader(src=" & m_BodyBGFilename & ");"
+            style += "filter:progid:DXImageTransform.Microsoft.AlphaImageLoader(src=" & Replace(GetImageFilenameForHTML(), "\", "/") & ");"
 
         Else
 

@@ -92,7 +92,7 @@ Public Class EditorTests
         properties.GradientStyle = 2
         Assert.Contains("linear-gradient(to bottom, rgba(0, 0, 255, 1.000) 0%", host.Canvas.GetBackgroundColor())
         properties.DivBgImg = host.Image("bg.png", 10, 10)
-        Assert.Contains("AlphaImageLoader(src=" & properties.DivBgImg, host.Canvas.GetBackgroundColor())
+        Assert.Contains("AlphaImageLoader(src=images/bg.png);", host.Canvas.GetBackgroundColor())
 
         Dim position As New Tab()
         host.Canvas.SetTabPosition(position)

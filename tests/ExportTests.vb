@@ -107,6 +107,9 @@ Public Class ExportTests
         Using copy As New Bitmap(Path.Combine(host.Kernel.WebPath, "images", "bg_LMResized_2.jpg"))
             Assert.Equal(New Size(960, 480), copy.Size)
         End Using
+        host.Canvas.m_BodyBGFilename = host.Image("IMAGES/up.JPG", 2000, 1000)
+        Assert.Contains("url(""images/up_LMResized_2.JPG"")", host.ExportCSS())
+        Assert.True(File.Exists(Path.Combine(host.Kernel.WebPath, "images", "up_LMResized_2.JPG")))
 
         host.Canvas.m_BodyBGFilename = host.Image("IMAGES/anim.gif", 2000, 1000)
         Assert.Contains("url(""images/anim.gif"")", host.ExportCSS())
