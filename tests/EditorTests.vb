@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports Xunit
 
-' Jobs 4, 9, 10, 11 and 13: drawing, the property panel and tabs, the property bag, copy, anchors.
+' Drawing, the property panel and tabs, the property bag, copy, anchors.
 Public Class EditorTests
 
     Private Shared Function Drawn(host As Host, Optional w As Integer = 100, Optional h As Integer = 100) As Bitmap

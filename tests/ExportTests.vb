@@ -2,8 +2,8 @@ Imports System.Drawing
 Imports System.IO
 Imports Xunit
 
-' Jobs 5 to 8 and 12: CSS, the background image and its resized copies, HTML layout, mobile
-' script, and the delegates that replace an export.
+' CSS, the background image and its resized copies, HTML layout, mobile script, and
+' the delegates that replace an export.
 Public Class ExportTests
 
     Private Shared Function Lines(text As String) As String()

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-' Jobs 1 to 3: set up a block, save it to the page file and load it back.
+' Set up a block, save it to the page file and load it back.
 Public Class PageFileTests
 
     <Fact>
