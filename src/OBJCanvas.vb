@@ -322,23 +322,22 @@ Public Class OBJCanvas
             Dim targetImage As New Bitmap(bmpBodyBG, CInt(neww), CInt(newh))
             bmpBodyBG.Dispose()
 
-            Dim clone As Bitmap
-            Dim x As Rectangle
+            Dim cropRect As Rectangle
 
             Try
                 ' Crops the scaled bitmap around its centre; the offset is half the overflow on
                 ' each axis. Example: a 1000×500 image in a 400×400 block scales to 800×400, so
                 ' the crop starts at x=200, y=0.
-                x = New Rectangle(CInt(0.5 * Math.Abs(neww - objw)), CInt(0.5 * Math.Abs(newh - objh)), CInt(objw + 0.5 * Math.Abs(neww - objw)), CInt(objh + 0.5 * Math.Abs(newh - objh)))
+                cropRect = New Rectangle(CInt(0.5 * Math.Abs(neww - objw)), CInt(0.5 * Math.Abs(newh - objh)), CInt(objw + 0.5 * Math.Abs(neww - objw)), CInt(objh + 0.5 * Math.Abs(newh - objh)))
 
                 ' Width and height are clamped so the crop never runs past the scaled bitmap. In
                 ' the example, the width becomes 800-200=600, and the first 400 pixels drawn are
                 ' the centred band.
-                If (x.Left + x.Width) > (targetImage.Width - x.Left) Then
-                    x.Width = targetImage.Width - x.Left
+                If (cropRect.Left + cropRect.Width) > (targetImage.Width - cropRect.Left) Then
+                    cropRect.Width = targetImage.Width - cropRect.Left
                 End If
-                If (x.Top + x.Height) > (targetImage.Height - x.Top) Then
-                    x.Height = targetImage.Height - x.Top
+                If (cropRect.Top + cropRect.Height) > (targetImage.Height - cropRect.Top) Then
+                    cropRect.Height = targetImage.Height - cropRect.Top
                 End If
             Catch ex As Exception
             End Try
@@ -347,9 +346,7 @@ Public Class OBJCanvas
 
                 ' GDI+ Clone raises OutOfMemoryException for a rectangle outside the bitmap.
                 ' Catching it leaves clonedBitmap as Nothing, and no image is drawn.
-                clone = targetImage.Clone(x, PixelFormat.Undefined)
-
-                clonedBitmap = clone
+                clonedBitmap = targetImage.Clone(cropRect, PixelFormat.Undefined)
 
             Catch e As OutOfMemoryException
             End Try
