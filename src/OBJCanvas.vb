@@ -114,8 +114,7 @@ Public Class OBJCanvas
 
             fio.LoadStringW(strjson)
 
-            Dim jsonData As New JsonData()
-            jsonData = JsonMapper.ToObject(strjson)
+            Dim jsonData As JsonData = JsonMapper.ToObject(strjson)
 
             'Parse json data and fill var
             m_BackgroundColor1 = CType(jsonData("m_BackgroundColor1"), String)
@@ -409,7 +408,7 @@ Public Class OBJCanvas
             Dim fullValue As Integer = 0
             Dim baseimagevalue As Integer = 0
 
-            ratio = CDbl(baseImage.Width) / CDbl(baseImage.Height)
+            ratio = baseImage.Width / baseImage.Height
 
             ' ratio is width/height. Example: a 2000×1000 image (ratio 2) in a 500×300 block sets
             ' useW True, fullValue 300 and baseimagevalue 1000. Step 1 (240) is below 300. Step 2
@@ -456,7 +455,6 @@ Public Class OBJCanvas
 
             If maxValue <> 0 Then
                 Dim basefilename As String = strpath.Substring(0, strpath.LastIndexOf("."))
-                Dim newfilename As String = basefilename
 
                 For cRes As Integer = maxValue To minValue Step -1
                     ' Names follow base + SIZE_STRING + step + extension, e.g. bg_LMResized_2.jpg.
