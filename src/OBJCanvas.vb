@@ -423,14 +423,13 @@ Public Class OBJCanvas
                 baseimagevalue = baseImage.Height
             End If
 
-            ' No copies are made unless the image is more than 240 px larger than the block in
-            ' both width and height. The ratio is still returned.
-            If m_objectwrp.w + 240 >= baseImage.Width Or m_objectwrp.h + 240 >= baseImage.Height Then
+            ' No copies are made unless the image is more than one step (240 px) larger than the
+            ' block in both width and height. The ratio is still returned.
+            If m_objectwrp.w + BASESIZE_WIDTH >= baseImage.Width Or m_objectwrp.h + BASESIZE_WIDTH >= baseImage.Height Then
                 Return ratio
             End If
-            ' 1680 is NumberOfResize × BASESIZE_WIDTH, the largest step, so no step could fit a
-            ' bigger side.
-            If fullValue > 1680 Then
+            ' The largest step is 1680 px, so no step could fit a bigger side.
+            If fullValue > NumberOfResize * BASESIZE_WIDTH Then
                 Return ratio
             End If
 
