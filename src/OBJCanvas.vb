@@ -39,7 +39,7 @@ Public Class OBJCanvas
     Private Const SIZE_STRING As String = "_LMResized_"
 
     Public m_BodyBGFilename As String = ""
-    Public m_BodyBGBitmapKeepRatio As Integer = 0
+    Public m_BodyBGBitmapKeepRatio As Integer = BgBitmapStretch
 
 
     ' Used to overwrite original export function
@@ -142,7 +142,7 @@ Public Class OBJCanvas
                     End If
                 Catch ex As Exception
                     m_BodyBGFilename = ""
-                    m_BodyBGBitmapKeepRatio = 0
+                    m_BodyBGBitmapKeepRatio = BgBitmapStretch
                 End Try
             End If
 
@@ -187,7 +187,7 @@ Public Class OBJCanvas
 
         ' Reinit Body bg
         m_BodyBGFilename = ""
-        m_BodyBGBitmapKeepRatio = 0
+        m_BodyBGBitmapKeepRatio = BgBitmapStretch
 
         Return True
     End Function

@@ -125,7 +125,7 @@ Public Class EditorTests
         source.Canvas.m_BackgroundColor2 = "ARGB:FF040506"
         source.Canvas.m_GradientStyle = 3
         source.Canvas.m_BodyBGFilename = "bg.png"
-        source.Canvas.m_BodyBGBitmapKeepRatio = 1
+        source.Canvas.m_BodyBGBitmapKeepRatio = OBJCanvas.BgBitmapKeepRatio
         Dim copy As New Host()
         copy.Canvas.CopyFrom(source.Canvas)
         Assert.Equal({"ARGB:FF010203", "ARGB:FF040506", "3", "bg.png", "1"},

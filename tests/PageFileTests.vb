@@ -35,7 +35,7 @@ Public Class PageFileTests
         host.Canvas.m_BackgroundColor2 = "ARGB:80000000"
         host.Canvas.m_GradientStyle = 2
         host.Canvas.m_BodyBGFilename = outside
-        host.Canvas.m_BodyBGBitmapKeepRatio = 1
+        host.Canvas.m_BodyBGBitmapKeepRatio = OBJCanvas.BgBitmapKeepRatio
         host.Canvas.PreSave()
         Dim imported As String = Path.Combine(host.Kernel.ProjectPath, "IMAGES", "bg.png")
         Assert.True(File.Exists(imported))
@@ -49,7 +49,7 @@ Public Class PageFileTests
         Assert.Equal("ARGB:80000000", loaded.Canvas.m_BackgroundColor2)
         Assert.Equal(2, loaded.Canvas.m_GradientStyle)
         Assert.Equal(imported, loaded.Canvas.m_BodyBGFilename)
-        Assert.Equal(1, loaded.Canvas.m_BodyBGBitmapKeepRatio)
+        Assert.Equal(OBJCanvas.BgBitmapKeepRatio, loaded.Canvas.m_BodyBGBitmapKeepRatio)
     End Sub
 
     <Fact>
