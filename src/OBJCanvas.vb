@@ -589,23 +589,23 @@ Public Class OBJCanvas
 
                     If m_objectwrp.IsFullWidth Then
 
-                        Dim leftMargi As Integer = 0
-                        Dim topMargi As Integer = 0
-                        Dim rightMargi As Integer = 0
-                        Dim bottomMargi As Integer = 0
+                        Dim leftMargin As Integer = 0
+                        Dim topMargin As Integer = 0
+                        Dim rightMargin As Integer = 0
+                        Dim bottomMargin As Integer = 0
                         Dim maxWi As Integer
-                        Call GetMargin(leftMargi, topMargi, rightMargi, bottomMargi)
+                        Call GetMargin(leftMargin, topMargin, rightMargin, bottomMargin)
 
                         ' Full width on mobile turns pixels into percentages of width plus
                         ' margins. Example: width 800 with 100 px margins on each side gives 10%
                         ' per margin and width 80%. With 50 px padding on each side, the inner
                         ' width is 90%.
-                        Dim intwidth As Integer = strWidth + leftMargi + rightMargi
-                        Dim leftMargienpercent As Integer = CInt((leftMargi * 100) / intwidth)
-                        Dim rightMarginpercent As Integer = CInt((rightMargi * 100) / intwidth)
+                        Dim intwidth As Integer = strWidth + leftMargin + rightMargin
+                        Dim leftMarginpercent As Integer = CInt((leftMargin * 100) / intwidth)
+                        Dim rightMarginpercent As Integer = CInt((rightMargin * 100) / intwidth)
                         Dim leftpaddingpercent As Integer = CInt((strPaddingLeft * 100) / intwidth)
                         Dim rightpaddingpercent As Integer = CInt((strPaddingRight * 100) / intwidth)
-                        maxWi = 100 - leftMargienpercent - rightMarginpercent
+                        maxWi = 100 - leftMarginpercent - rightMarginpercent
                         destwidth = maxWi & "%"
                         destwidthcontainer = (100 - leftpaddingpercent - rightpaddingpercent) & "%" ' width - padding left - padding right
                     End If
@@ -976,9 +976,9 @@ Public Class OBJCanvas
 
         End If
 
-        ' Warp the content
-        Dim warpDHTML As String = ""
-        warpDHTML = "$(""#" & userid & """).wrap($('" & offsetdiv & "'));"
+        ' Wrap the content
+        Dim wrapDHTML As String = ""
+        wrapDHTML = "$(""#" & userid & """).wrap($('" & offsetdiv & "'));"
 
         'Margin top and bottom
         If m_objectwrp.DockInParent <> 0 Then
@@ -986,12 +986,12 @@ Public Class OBJCanvas
             ' time.
             If m_objectwrp.autoheight Then
                 ' Case if the height is auto for children, set the height of extensible else the content would be the min height.
-                warpDHTML &= " $(""#" & userid & "_container"").height($(""#" & userid & """).height());"
+                wrapDHTML &= " $(""#" & userid & "_container"").height($(""#" & userid & """).height());"
             End If
         End If
         If m_kernel.isjQueryMobileVersion() Then
             fio.WriteString(strBaseParam)
-            fio.WriteString(warpDHTML)
+            fio.WriteString(wrapDHTML)
         End If
         Return True
     End Function
